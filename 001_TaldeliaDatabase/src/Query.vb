@@ -1,5 +1,5 @@
 Public Class Query(Of T)
-    Implements IQuery(Of T), IEnumerable
+    Implements IQuery(Of T), IEnumerable(Of T)
 
     ''' <summary>
     ''' Private, so a query cannot exist without a provider.
@@ -60,7 +60,7 @@ Public Class Query(Of T)
     Public Function ToList() As IList(Of T) Implements IQuery(Of T).ToList
         Return CType(Provider.Execute(Me), IList(Of T))
     End Function
-    Public Function ToItem() As T
+    Public Function ToItem() As T Implements IQuery(Of T).ToItem
         Dim l As IList = Provider.Execute(Me)
         ' Zero rows and more than one row both give Nothing, which is the default value when T is
         ' a value type.

@@ -7,9 +7,9 @@ Public Class CollectionEntityArchive
     Implements IEntityArchive
 
     ''' <summary>
-    ''' Must be set before Archives is read, or reading it throws NullReferenceException.
+    ''' Created on ToCollection, which turns the archived instance into its elements.
     ''' </summary>
-    Friend Property Container As ArchiveContainer
+    Friend Property Container As New ArchiveContainer(AddressOf ToCollection)
 
     Private Function ToCollection(ByVal instance As Object) As ICollection
 

@@ -42,7 +42,7 @@ Friend NotInheritable Class DirtyObjectCreater
         Return result
     End Function
 
-    Private Shared Function ToCollection(ByVal obj As Object) As ICollection
+    Friend Shared Function ToCollection(ByVal obj As Object) As ICollection
         Static empty As ICollection = Enumerable.Empty(Of Object)()
         Dim collection As ICollection = TryCast(obj, ICollection)
         If collection IsNot Nothing Then

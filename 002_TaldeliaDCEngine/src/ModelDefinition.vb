@@ -9,7 +9,7 @@ Public Class ModelDefinition
   ''' Shared event: a handler added here applies to every definition created after it, until it is
   ''' removed.
   ''' </summary>
-  Public Shared Event OnModelNameBuiding As EventHandler(Of ModelNameBuildingEventAtgs)
+  Public Shared Event OnModelNameBuiding As EventHandler(Of EntityNameBuildingEventAtgs)
   Public Shared Function Create(ByVal modelType As Type) As ModelDefinition
     If modelType Is Nothing Then
       Throw New ArgumentNullException("modelType")
@@ -41,15 +41,15 @@ Public Class ModelDefinition
       defin.KeyProperties.Add(keyprop)
     Next
 
-    Dim args As New ModelNameBuildingEventAtgs
-    args.ModelType = modelType
+    Dim args As New EntityNameBuildingEventAtgs
+    args.EntityType = modelType
     ' The default name is the type's short name, without its namespace; handlers may replace it.
-    args.ModelName = modelType.Name
+    args.EntityName = modelType.Name
 
     defin.RaiseModelNameBuildingEvent(args)
     ' Read back after the event so a handler's change is kept. With no handler attached, the
     ' short name stays.
-    defin.ModelName = args.ModelName
+    defin.ModelName = args.EntityName
 
     Return defin
   End Function
@@ -58,7 +58,7 @@ Public Class ModelDefinition
 
   End Sub
 
-  Private Sub RaiseModelNameBuildingEvent(ByVal e As ModelNameBuildingEventAtgs)
+  Private Sub RaiseModelNameBuildingEvent(ByVal e As EntityNameBuildingEventAtgs)
     RaiseEvent OnModelNameBuiding(Me, e)
   End Sub
 

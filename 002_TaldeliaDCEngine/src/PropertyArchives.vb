@@ -8,7 +8,7 @@ Imports System.Reflection
 Public Class CollectionPropertyArchive
     Inherits PropertyArchive
     Implements IDirtyObjectConverter
-    Private Property Container As ArchiveContainer
+    Private Property Container As New ArchiveContainer(AddressOf ToCollectionOrNothing)
 
     Private Function ToCollectionOrNothing(instance As Object) As ICollection
         Dim col = PropertyInfo.GetValue(instance, Nothing)

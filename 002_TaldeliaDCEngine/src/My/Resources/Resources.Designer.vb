@@ -38,6 +38,24 @@ Namespace My.Resources
             End Set
         End Property
 
+        '''<summary>
+        '''  型 System.String のローカライズされた文字列を検索します。
+        '''</summary>
+        Friend ReadOnly Property ALREADY_ARCHIVE_REGISTED_EXCEPTION() As String
+            Get
+                Return ResourceManager.GetString("ALREADY_ARCHIVE_REGISTED_EXCEPTION", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  型 System.String のローカライズされた文字列を検索します。
+        '''</summary>
+        Friend ReadOnly Property KEY_CONSTRAINT_CONFIG_FILE() As String
+            Get
+                Return ResourceManager.GetString("KEY_CONSTRAINT_CONFIG_FILE", resourceCulture)
+            End Get
+        End Property
+
         '<summary>
         '  Looks up a localized string similar to キーアーカイブにすでにキーが登録されています。キーは一意である必要があります。キー：{0}.
         '</summary>
