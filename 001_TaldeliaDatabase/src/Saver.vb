@@ -11,7 +11,7 @@ Public Class Saver
 		If trn Is Nothing Then
 			Throw New ArgumentNullException("trn")
 		End If
-		If trn Is Nothing Then
+		If prefix Is Nothing Then
 			Throw New ArgumentNullException("prefix")
 		End If
 
