@@ -15,9 +15,6 @@ Public Class RelatedProperty
     End Sub
 
     Public Overloads Shared Function Create(ByVal prop As PropertyInfo, ByVal upperProperty As LiteralProperty) As RelatedProperty
-        If upperProperty Is Nothing Then
-            Throw New ArgumentNullException("upperProperty")
-        End If
         Return New RelatedProperty(prop, upperProperty)
     End Function
 
