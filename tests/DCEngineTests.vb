@@ -35,6 +35,25 @@ Public Class DCEngineTests
     End Sub
 
     <Fact>
+    Public Sub ModelDefinitionNamesThroughTheEventAndFindsKeysOwnersChildrenAndBase()
+        Dim handler As EventHandler(Of EntityNameBuildingEventAtgs) = Sub(sender, e) e.EntityName = "T_" & e.EntityType.Name
+        AddHandler ModelDefinition.OnModelNameBuiding, handler
+        Try
+            Assert.Equal("T_Purchase", ModelDefinition.Create(GetType(Purchase)).ModelName)
+        Finally
+            RemoveHandler ModelDefinition.OnModelNameBuiding, handler
+        End Try
+        Dim purchase = ModelDefinition.Create(GetType(Purchase))
+        Assert.Equal("Purchase", purchase.ModelName)
+        Assert.Equal({"PurchaseID"}, Names(purchase.KeyProperties))
+        Assert.Equal({"Customer", "Shop"}, purchase.UpperProperties.Select(Function(p) p.Name))
+        Assert.Equal({"Lines"}, purchase.LowerProperties.Select(Function(p) p.Name))
+        Dim premium = ModelDefinition.Create(GetType(PremiumCustomer))
+        Assert.Equal(GetType(Customer), premium.BaseModelType)
+        Assert.Equal({"CustomerID", "Discount"}, Names(premium.LiteralProperties))
+    End Sub
+
+    <Fact>
     Public Sub FormattersFollowTheirRules()
         Assert.Equal({"Categories", "Days", "Boxes", "Knives", "Shops"}, {"Category", "Day", "Box", "Knife", "Shop"}.Select(AddressOf PluralFormatter.ToPlural))
         Assert.Equal({"ORDER_ITEM", "HTMLPAGE", "ORDER2ITEM", ""}, {"OrderItem", "HTMLPage", "Order2Item", Nothing}.Select(AddressOf SnakeCaseFormatter.ToSnakeCase))
