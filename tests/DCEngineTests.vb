@@ -95,6 +95,7 @@ Public Class DCEngineTests
         Dim premium As New PremiumCustomer With {.CustomerID = 2}
         Assert.Equal({GetType(Customer), GetType(PremiumCustomer)}, Storage.ToAddDirtyObjects(premium).Select(Function(d) d.InstanceType))
         Assert.Equal({GetType(Purchase), GetType(PurchaseLine), GetType(PurchaseLine)}, Storage.ToDeleteDirtyObjects(purchase).Select(Function(d) d.InstanceType))
+        Assert.Equal({GetType(Customer), GetType(Customer), GetType(PremiumCustomer)}, Storage.ToDeleteDirtyObjects({New Customer With {.CustomerID = 1}, premium}).Select(Function(d) d.InstanceType))
         Assert.Equal(DirtyTypes.Delete, New Storage(premium).ToDirtyObjects(Nothing).First().DirtyType)
     End Sub
 

@@ -1,6 +1,6 @@
 Public Class CollectionModelArchive
   Implements IModelArchive
-  Friend Property Container As ArchiveContainer
+  Friend Property Container As New ArchiveContainer(AddressOf ToCollection)
   Private Function ToCollection(ByVal instance As Object) As ICollection
     Dim cl As ICollection = DirectCast(instance, ICollection)
     Return cl

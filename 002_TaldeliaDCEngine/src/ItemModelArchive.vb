@@ -98,7 +98,7 @@ Public Class ItemModelArchive
   ''' Result order: all base levels first, then this level's update (only if a simple property
   ''' changed), then each child collection's changes.
   ''' </summary>
-  Public Function ToDirtyObjects(ByVal instance As Object) As ICollection(Of DirtyObject)
+  Public Function ToDirtyObjects(ByVal instance As Object) As ICollection(Of DirtyObject) Implements IDirtyObjectConverter.ToDirtyObjects
     Dim dirtyes As New List(Of DirtyObject)
     If BaseArchive IsNot Nothing Then
       dirtyes.AddRange(BaseArchive.ToDirtyObjects(instance))
