@@ -60,9 +60,10 @@ Public Module DBCommandExtension
     Public Function ToHardCode(ByVal source As IDbCommand) As String
         If source Is Nothing Then Throw New ArgumentNullException("source")
         Dim result As String = source.CommandText
-        For Each prm As IDbDataParameter In source.Parameters
+        For Each prm As IDbDataParameter In source.Parameters.Cast(Of IDbDataParameter)().OrderByDescending(Function(p) p.ParameterName.Length)
             ' Each occurrence of the name becomes its value in single quotes, numbers
-            ' included, so the result is for reading rather than running.
+            ' included, so the result is for reading rather than running. Longer names go
+            ' first, so @W1 does not rewrite the start of @W10.
             result = result.Replace(prm.ParameterName, String.Format("'{0}'", prm.Value))
         Next
         Return result

@@ -36,16 +36,18 @@ Module PropertyInfoExtension
     ''' <remarks></remarks>
     <Extension()>
     Public Function ToCommandKey(ByVal prop As PropertyInfo) As CommandKeyAttribute
-        ' The Static cache is shared by all callers. Nothing results are cached too, so
-        ' attributes are read once per property.
+        ' The Static cache is shared by all callers, so it is locked. Nothing results are
+        ' cached too, so attributes are read once per property.
         Static commandKeyCache As New Dictionary(Of System.Reflection.PropertyInfo, CommandKeyAttribute)
-        If Not commandKeyCache.ContainsKey(prop) Then
-            Dim result As CommandKeyAttribute = _
-                (From el As CommandKeyAttribute In prop.GetCustomAttributes(GetType(CommandKeyAttribute), False) _
-                Select el).FirstOrDefault()
-            commandKeyCache.Add(prop, result)
-        End If
-        Return commandKeyCache(prop)
+        SyncLock commandKeyCache
+            If Not commandKeyCache.ContainsKey(prop) Then
+                Dim result As CommandKeyAttribute = _
+                    (From el As CommandKeyAttribute In prop.GetCustomAttributes(GetType(CommandKeyAttribute), False) _
+                    Select el).FirstOrDefault()
+                commandKeyCache.Add(prop, result)
+            End If
+            Return commandKeyCache(prop)
+        End SyncLock
     End Function
 
 End Module

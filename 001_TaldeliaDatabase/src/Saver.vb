@@ -109,7 +109,10 @@ Public Class Saver
 			End Select
 
 			' ExecuteNonQuery
-			Dim resultCount = cmd.WriteLog().ExecuteNonQuery()
+			Dim resultCount As Integer
+			Using cmd
+				resultCount = cmd.WriteLog().ExecuteNonQuery()
+			End Using
 
 			' Validate
 			If resultCount = 0 Then
@@ -141,7 +144,10 @@ Public Class Saver
 
 			' The key's command text must return a single scalar, which is written to the
 			' property.
-			Dim keyValue = CreateCommand(key.CommandText).WriteLog().ExecuteScalar()
+			Dim keyValue As Object
+			Using keyCommand = CreateCommand(key.CommandText)
+				keyValue = keyCommand.WriteLog().ExecuteScalar()
+			End Using
 
 			prop.SetLiteralValue(c.Instance, keyValue)
 		Next prop
@@ -156,7 +162,10 @@ Public Class Saver
 				Continue For
 			End If
 
-			Dim keyValue = CreateCommand(key.CommandText).WriteLog().ExecuteScalar()
+			Dim keyValue As Object
+			Using keyCommand = CreateCommand(key.CommandText)
+				keyValue = keyCommand.WriteLog().ExecuteScalar()
+			End Using
 
 			prop.SetLiteralValue(c.Instance, keyValue)
 		Next prop

@@ -98,19 +98,21 @@ Friend Class TableMapFactory
             ElseIf Query.IgnoreJoins.Contains(item) Then
                 Continue For
             End If
-            ' A nullable owner passes its nullable flag down to the tables nested beneath it.
+            ' A nullable owner passes its nullable flag down to the tables nested beneath it,
+            ' not to its sibling owners.
+            Dim relationIsNullable = isNullable
             If item.IsNullable Then
-                isNullable = True
+                relationIsNullable = True
             End If
             Dim Relation = Create(Of RelatedTableMap)(
                     Function()
                         Return New RelatedTableMap With {
                                    .RelationType = RelationTypes.Upper,
-                                   .IsNullable = isNullable
+                                   .IsNullable = relationIsNullable
                                    }
                     End Function,
                     item.PropertyType,
-                    lv + 1, isNullable
+                    lv + 1, relationIsNullable
                     )
             ' The relation joins on the owner property's literal properties.
             For Each sub_item In item.ToLiteralProperties

@@ -29,15 +29,16 @@ Namespace SqlServer
 				entity = t.ToEntityDefinition()
 
 				' Entity to CommandText
-				Dim cmd = cn.CreateCommand()
-				cmd.CommandText = ToCommandText(entity)
-				' Entities without columns produce no text and are skipped.
-				If String.IsNullOrEmpty(cmd.CommandText) Then
-					Continue For
-				End If
+				Using cmd = cn.CreateCommand()
+					cmd.CommandText = ToCommandText(entity)
+					' Entities without columns produce no text and are skipped.
+					If String.IsNullOrEmpty(cmd.CommandText) Then
+						Continue For
+					End If
 
-				' Execute NonQuery
-				cmd.WriteLog().ExecuteNonQuery()
+					' Execute NonQuery
+					cmd.WriteLog().ExecuteNonQuery()
+				End Using
 			Next t
 		End Sub
 
