@@ -1,33 +1,38 @@
 Imports System.IO
+Imports System.Xml
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' Base class to want to Serializable object.
+''' Serializer Utility class.
 ''' </summary>
-''' <typeparam name="T">Type want to Serializable object.</typeparam>
 ''' <remarks></remarks>
-Public MustInherit Class Serializer(Of T)
+Public NotInheritable Class Serializer
 
     ''' <summary>
-    ''' Serialize Me
+    ''' Private so the class is never instantiated; only Deserialize is used.
     ''' </summary>
-    ''' <param name="path">Save file path</param>
-    ''' <remarks></remarks>
-    Public Sub Serialize(ByVal path As String)
+    Private Sub New()
 
-        ' Uses the runtime type, so members of the derived class are written, not only those
-        ' declared on Serializer(Of T).
-        Dim xmlSerializer As XmlSerializer = New XmlSerializer(Me.GetType())
+    End Sub
+
+    Public Shared Function Deserialize(Of T)(ByVal path As String) As T
+
+        Dim xmlSerializer As XmlSerializer = New XmlSerializer(GetType(T))
 
         Dim fs As FileStream = Nothing
         Try
-            fs = New FileStream(path, FileMode.Create)
+            fs = New FileStream(path, FileMode.Open)
 
-            Using sw As StreamWriter = New StreamWriter(fs)
-                ' The writer now owns the stream. Clearing fs stops Finally from disposing it
-                ' again; Finally disposes it only if the writer was never created.
+            Using sr As StreamReader = New StreamReader(fs)
+                ' The reader now owns the stream, so Finally disposes it only if the reader
+                ' was never created.
                 fs = Nothing
-                xmlSerializer.Serialize(sw, Me)
+                ' A file that contains a DTD throws instead of loading, and no external
+                ' resources are resolved.
+                Dim settings As New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit, .XmlResolver = Nothing}
+                Using reader As XmlReader = XmlReader.Create(sr, settings)
+                    Return DirectCast(xmlSerializer.Deserialize(reader), T)
+                End Using
             End Using
         Finally
             If fs IsNot Nothing Then
@@ -35,6 +40,6 @@ Public MustInherit Class Serializer(Of T)
             End If
         End Try
 
-    End Sub
+    End Function
 
 End Class
