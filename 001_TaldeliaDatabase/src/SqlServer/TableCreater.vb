@@ -43,13 +43,12 @@ Namespace SqlServer
 		End Sub
 
 		Private Shared Function ToCommandText(def As DCEngine.EntityDefinition) As String
-			Dim xs = XNamespace.Get("")
-			Dim xn = xs.GetName("s")
-			Dim x = New XElement(xn)
 			' Any existing user table of that name is dropped first, so its data is lost. {0} is
 			' the entity name and {1} is the column list.
-			x.Add(New XCData(vbLf & "IF EXISTS (SELECT * FROM sysobjects WHERE name='{0}' AND xtype='U') DROP TABLE {0};" & vbLf & "CREATE TABLE {0} ({1});" & vbLf))
-			Dim template = x.Value.Trim()
+			Dim template = <s><![CDATA[
+IF EXISTS (SELECT * FROM sysobjects WHERE name='{0}' AND xtype='U') DROP TABLE {0};
+CREATE TABLE {0} ({1});
+]]></s>.Value.Trim()
 
 			Dim entityName = def.EntityName
 
