@@ -50,10 +50,10 @@ Public Class LoadableList(Of T)
             Return _parentInstance
         End Get
     End Property
-    Private _parentProp As Object
+    Private _parentProp As System.Reflection.PropertyInfo
     Public ReadOnly Property ParentProp As System.Reflection.PropertyInfo
         Get
-            Return DirectCast(_parentProp, System.Reflection.PropertyInfo)
+            Return _parentProp
         End Get
     End Property
     ''' <summary>

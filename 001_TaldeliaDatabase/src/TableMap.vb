@@ -27,7 +27,7 @@ Public MustInherit Class TableMap
             Me._index = value
             ' The alias follows the index, so 3 gives "T3". ToJoinString builds "T" & Index
             ' itself, so the two forms must match.
-            Me._aliasName = "T" & CStr(value)
+            Me._aliasName = "T" & value
         End Set
     End Property
 
@@ -100,7 +100,7 @@ Public MustInherit Class TableMap
                 onsb.AppendDelimiter(" AND ")
                 ' The left side is this table's column and the right side is the related
                 ' table's column. Several keys give "T0.A = T1.B AND T0.C = T1.D".
-                onsb.AppendFormat("T{0}.{1}", Me.Index, CType(k, LiteralProperty).LiteralName)
+                onsb.AppendFormat("T{0}.{1}", Me.Index, k.LiteralName)
                 onsb.Append(" = ")
                 onsb.AppendFormat("T{0}.{1}", l.Index, k.UpperProperty.LiteralName)
             Next
