@@ -66,8 +66,7 @@ Public Class LoadableListActivator
 
     Private Function ActivateLoadableList() As ILoadableList
         Dim listType = LowerT.ToLoadableListGenericType()
-        Dim list = Activator.CreateInstance(listType, Current, ParentProperty)
-        Return list
+        Return Activator.CreateInstance(listType, Current, ParentProperty)
     End Function
 
 End Class

@@ -70,9 +70,7 @@ Public Class RootTableMap
 			row.Add(reader.GetName(i), reader.GetValue(i))
 		Next i
 
-		Dim instance = ToEntity(row)
-
-		Return instance
+		Return ToEntity(row)
 	End Function
 
 	Private Function ToEntity(row As Dictionary(Of String, Object)) As Object

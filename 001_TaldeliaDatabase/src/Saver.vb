@@ -17,9 +17,7 @@ Public Class Saver
 
 		' The connection is taken from the transaction, so commands run on the connection the
 		' transaction was started on.
-		Dim s As New Saver(trn.Connection, trn, prefix)
-
-		Return s
+		Return New Saver(trn.Connection, trn, prefix)
 	End Function
 
 #End Region

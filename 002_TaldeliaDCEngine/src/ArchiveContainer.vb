@@ -71,28 +71,22 @@ Friend Class ArchiveContainer
 
         ' Deferred query: keys present now but absent from the archive are inserts. It reads
         ' Archives when enumerated, not when built.
-        Dim add As IEnumerable(Of Object) = From el In actuals Where Not Archives.ContainsKey(el.Key)
-                                            Select el.Value
-
-        Return add
+        Return From el In actuals Where Not Archives.ContainsKey(el.Key)
+               Select el.Value
 
     End Function
 
     Private Function ToDeleteArchives(ByVal actuals As Dictionary(Of String, Object)) As IEnumerable(Of ItemEntityArchive)
 
-        Dim delete As IEnumerable(Of ItemEntityArchive) = From el In Archives Where Not actuals.Keys.Contains(el.Key)
-                                                          Select el.Value
-
-        Return delete
+        Return From el In Archives Where Not actuals.Keys.Contains(el.Key)
+               Select el.Value
 
     End Function
 
     Private Function ToExistArchives(ByVal actuals As Dictionary(Of String, Object)) As IEnumerable(Of ItemEntityArchive)
 
-        Dim exist As IEnumerable(Of ItemEntityArchive) = From el In Archives Where actuals.ContainsKey(el.Key)
-                                                         Select el.Value
-
-        Return exist
+        Return From el In Archives Where actuals.ContainsKey(el.Key)
+               Select el.Value
 
 
     End Function
@@ -102,9 +96,8 @@ Friend Class ArchiveContainer
         ' Only applied to archives whose key exists in actuals, so this lookup does not throw.
         Dim dirtyCheck As Predicate(Of ItemEntityArchive) = Function(arch) arch.IsDirty(actuals(arch.Key))
 
-        Dim update As IEnumerable(Of ItemEntityArchive) = From el In ToExistArchives(actuals)
-                                                          Where dirtyCheck(el)
-        Return update
+        Return From el In ToExistArchives(actuals)
+               Where dirtyCheck(el)
 
     End Function
 
@@ -156,8 +149,7 @@ Friend Class ArchiveContainer
 
         For Each el In elements
 
-            Dim dirties As List(Of DirtyObject) = DirtyObjectCreater.ToAddDirtyObjects(el)
-            result.AddRange(dirties)
+            result.AddRange(DirtyObjectCreater.ToAddDirtyObjects(el))
 
         Next
 
@@ -177,8 +169,7 @@ Friend Class ArchiveContainer
 
         For Each Archive In (From el In Archives Select el.Value)
 
-            Dim dirties As ICollection(Of DirtyObject) = Archive.ToDeleteDirtyObjects
-            result.AddRange(dirties)
+            result.AddRange(Archive.ToDeleteDirtyObjects)
 
         Next
 
@@ -228,9 +219,7 @@ Friend Class ArchiveContainer
 
     Private Function ToCollectionOrNothing(ByVal instance As Object) As ICollection
 
-        Dim result As ICollection = ToCollectionLogic.Invoke(instance)
-
-        Return result
+        Return ToCollectionLogic.Invoke(instance)
 
     End Function
 

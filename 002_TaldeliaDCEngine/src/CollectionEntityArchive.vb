@@ -13,9 +13,7 @@ Public Class CollectionEntityArchive
 
     Private Function ToCollection(ByVal instance As Object) As ICollection
 
-        Dim collection As ICollection = DirectCast(instance, ICollection)
-
-        Return collection
+        Return DirectCast(instance, ICollection)
 
     End Function
 

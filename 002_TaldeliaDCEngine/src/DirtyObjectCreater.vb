@@ -16,8 +16,7 @@ Friend NotInheritable Class DirtyObjectCreater
             ' Each item must produce an item archive. An item that is itself an ICollection
             ' yields a collection archive, which makes the DirectCast throw.
             Dim archive As ItemEntityArchive = DirectCast(EntityArchiver.Create(reference), ItemEntityArchive)
-            Dim adirties As ICollection(Of DirtyObject) = archive.ToAddDirtyObjects(reference)
-            result.AddRange(adirties)
+            result.AddRange(archive.ToAddDirtyObjects(reference))
         Next
 
         Return result
@@ -35,8 +34,7 @@ Friend NotInheritable Class DirtyObjectCreater
         Dim archiveRoot As IEntityArchive = EntityArchiver.Create(instance)
 
         For Each itemArchive As ItemEntityArchive In archiveRoot.Archives
-            Dim ddirties = itemArchive.ToDeleteDirtyObjects()
-            result.AddRange(ddirties)
+            result.AddRange(itemArchive.ToDeleteDirtyObjects())
         Next
 
         Return result

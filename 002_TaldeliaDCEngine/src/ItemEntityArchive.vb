@@ -98,8 +98,7 @@ Public Class ItemEntityArchive
             result.Add(update)
         End If
         For Each c In (From kv In CollectionArchives Select kv.Value)
-            Dim cc = c.ToDirtyObjects(instance)
-            result.AddRange(cc)
+            result.AddRange(c.ToDirtyObjects(instance))
         Next
         Return result
     End Function
@@ -114,8 +113,7 @@ Public Class ItemEntityArchive
         If Not dirtyProps.Any Then
             Return Nothing
         End If
-        Dim d As New UpdateDirtyObject(Me, instance, dirtyProps.ToList())
-        Return d
+        Return New UpdateDirtyObject(Me, instance, dirtyProps.ToList())
     End Function
 
     ''' <summary>
@@ -129,8 +127,7 @@ Public Class ItemEntityArchive
         End If
         result.Add(New AddDirtyObject(instance, ClassType))
         For Each c In (From kv In CollectionArchives Select kv.Value)
-            Dim cc = c.ToAddDirtyObjects(instance)
-            result.AddRange(cc)
+            result.AddRange(c.ToAddDirtyObjects(instance))
         Next
         Return result
     End Function
@@ -149,8 +146,7 @@ Public Class ItemEntityArchive
         End If
         result.Add(New DeleteDirtyObject(Me))
         For Each c In (From kv In CollectionArchives Select kv.Value)
-            Dim cc = c.ToDeleteDirtyObjects()
-            result.AddRange(cc)
+            result.AddRange(c.ToDeleteDirtyObjects())
         Next
         Return result
     End Function

@@ -28,8 +28,7 @@ Public NotInheritable Class KeyGenerator
             keys.Add(prop.LiteralName, prop.GetLiteralValue(instance))
         Next
 
-        Dim result As String = Generate(instanceType, keys)
-        Return result
+        Return Generate(instanceType, keys)
     End Function
 
     ''' <summary>
@@ -66,8 +65,7 @@ Public NotInheritable Class KeyGenerator
             Return Nothing
         End If
 
-        Dim result As String = String.Format("{0}({1})", instanceType.FullName, hash.ToString())
-        Return result
+        Return String.Format("{0}({1})", instanceType.FullName, hash.ToString())
     End Function
 
 End Class

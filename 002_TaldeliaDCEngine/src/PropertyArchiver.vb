@@ -11,9 +11,7 @@ Friend NotInheritable Class PropertyArchiver
         Dim definition As EntityDefinition = t.ToEntityDefinition()
         Dim literalArchives = definition.LiteralProperties.Select(Function(l) CreateLiteralArchive(instance, l))
         Dim collectionArchives = definition.LowerProperties.Select(Function(p) PropertyArchiver.CreateCollectionArchive(instance, p))
-        Dim result = literalArchives.Union(collectionArchives)
-
-        Return result
+        Return literalArchives.Union(collectionArchives)
     End Function
 
     Private Shared Function CreateLiteralArchive(ByVal instance As Object, ByVal prop As LiteralProperty) As PropertyArchive

@@ -33,18 +33,15 @@ Public Class CollectionPropertyArchive
     End Sub
 
     Public Function ToAddDirtyObjects(instance As Object) As ICollection(Of DirtyObject) Implements IDirtyObjectConverter.ToAddDirtyObjects
-        Dim d = Container.ToAddDirtyObjects(instance)
-        Return d
+        Return Container.ToAddDirtyObjects(instance)
     End Function
 
     Public Function ToDeleteDirtyObjects() As ICollection(Of DirtyObject) Implements IDirtyObjectConverter.ToDeleteDirtyObjects
-        Dim d = Container.ToDeleteDirtyObjects()
-        Return d
+        Return Container.ToDeleteDirtyObjects()
     End Function
 
     Public Function ToDirtyObjects(instance As Object) As ICollection(Of DirtyObject) Implements IDirtyObjectConverter.ToDirtyObjects
-        Dim d = Container.ToDirtyObjects(instance)
-        Return d
+        Return Container.ToDirtyObjects(instance)
     End Function
 
     ''' <summary>

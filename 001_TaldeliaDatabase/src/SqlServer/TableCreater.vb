@@ -66,9 +66,7 @@ CREATE TABLE {0} ({1});
 				sqlColumn.AppendDelimiter(",").Append(primaryKeyText)
 			End If
 
-			Dim text = String.Format(template, entityName, sqlColumn.ToString())
-
-			Return text
+			Return String.Format(template, entityName, sqlColumn.ToString())
 		End Function
 
 		Private Shared Function ToColumText(def As DCEngine.EntityDefinition) As String
@@ -104,9 +102,7 @@ CREATE TABLE {0} ({1});
 			End If
 
 			''' CONSTRAINT PK_TableName PRIMARY KEY(KeyProperty, ...)
-			Dim text = String.Format("CONSTRAINT PK_{0} PRIMARY KEY({1})", entityName, sqlKeys.ToString())
-
-			Return text
+			Return String.Format("CONSTRAINT PK_{0} PRIMARY KEY({1})", entityName, sqlKeys.ToString())
 		End Function
 
 		''' <summary>
