@@ -31,12 +31,10 @@ Public Class QueryProvider
         Dim tmap = tfact.Create(rt, query)
         l = CreateListInstance(rt)
         Using cmd = Loader.BuildSelectCommand(tmap)
-            Dim i As Integer = 0
             Using r = cmd.WriteLog().ExecuteReader()
                 While r.Read
                     Dim instance = tmap.ToEntity(r)
                     l.Add(instance)
-                    i += 1
                 End While
             End Using
         End Using
