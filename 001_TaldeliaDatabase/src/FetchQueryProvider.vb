@@ -6,7 +6,6 @@ Public Class FetchQueryProvider
         Me.FetchTarget = target
     End Sub
 
-#Region "T:\FetchQueryProvider.cd"
     Private Property FetchTarget As IList
     ''' <summary>
     ''' Ignores listType and clears the target, so results refill the caller's existing list instead
@@ -16,6 +15,5 @@ Public Class FetchQueryProvider
         FetchTarget.Clear()
         Return FetchTarget
     End Function
-#End Region
 
 End Class

@@ -4,7 +4,6 @@ Public Class LoadableList(Of T)
     Inherits ObservableCollection(Of T)
     Implements ILoadableList
 
-#Region "T:\LoadableList`1.cd"
     Public Sub New(ByVal owner As Object, ByVal ownerProp As System.Reflection.PropertyInfo)
         _parentInstance = owner
         _parentProp = ownerProp
@@ -68,6 +67,5 @@ Public Class LoadableList(Of T)
             ParentProp.SetValue(item, ParentInstance, Nothing)
         Next
     End Sub
-#End Region
 
 End Class

@@ -28,7 +28,6 @@ Public Class Query(Of T)
     End Function
 #End Region
 
-#Region "T:\Query`1.cd"
     Public Property Provider As QueryProvider
         Get
             Return _provider
@@ -73,6 +72,5 @@ Public Class Query(Of T)
             Return GetType(T)
         End Get
     End Property
-#End Region
 
 End Class

@@ -6,7 +6,6 @@ Public Class QueryProvider
         Me.Loader = owner
     End Sub
 
-#Region "T:\QueryProvider.cd"
     Public Property Loader As Loader
         Get
             Return _loader
@@ -48,6 +47,5 @@ Public Class QueryProvider
         Next
         Return l
     End Function
-#End Region
 
 End Class
